@@ -130,7 +130,7 @@ Module FindAndUpdate
                                     'File(s) is/are on Citrix environment so should always be updated from the NAT path
                                     'copy the file with same name irrespective of extension
                                 End If
-                                fnameExt = FindFilesInNASDrive(fpath, "\\fileserver.example\national_macro_project\FindAndUpdateTestCopies\")
+                                fnameExt = FindFilesInNASDrive(fpath, My.Settings.NASFolder + "FindAndUpdateTestCopies\")
                                 'Check if the file is on the NAT path. If not insert that information on an error table.
                                 If (fnameExt Is Nothing) Then
                                     SaveErrorMessageToDB(UserName, drivePath, fpath, " File Not Found on \\fileserver.example\national_macro_project\FindAndUpdateTestCopies\")
@@ -166,7 +166,7 @@ Module FindAndUpdate
                                 ' other types from FindAndUpdateTestCopies.
                                 If fext.Equals(".mac") Then
 
-                                    fnameExt = FindFilesInNASDrive(fpath, "\\fileserver.example\national_macro_project\FindAndUpdateTest\")
+                                    fnameExt = FindFilesInNASDrive(fpath, My.Settings.NASFolder + "FindAndUpdateTest\")
 
                                     If (fnameExt Is Nothing) Then
                                         SaveErrorMessageToDB(UserName, drivePath, fpath, " File Not Found on \\fileserver.example\national_macro_project\FindAndUpdateMaster\ drive")
@@ -184,7 +184,7 @@ Module FindAndUpdate
                                     Else
                                         'Dates don`t match update the file that is on D`
                                         Try
-                                            My.Computer.FileSystem.CopyFile("\\fileserver.example\national_macro_project\FindAndUpdateTest\" + foundFile.ToString(), drivePath + foundFile.ToString(), True)
+                                            My.Computer.FileSystem.CopyFile(My.Settings.NASFolder + "FindAndUpdateTest\" + foundFile.ToString(), drivePath + foundFile.ToString(), True)
                                         Catch ex As Exception
                                             SaveErrorMessageToDB(UserName, drivePath, fpath, "Error copying file from \\fileserver.example\National_Macro_Project\FindAndUpdateMaster\ drive to c:\ drive")
                                             'Insert error inside the DB as well
@@ -194,7 +194,7 @@ Module FindAndUpdate
 
                                 Else
                                     'File needs to be updated only from the Non-Uncontrolled path drive
-                                    fnameExt = FindFilesInNASDrive(fpath, "\\fileserver.example\national_macro_project\FindAndUpdateTestCopies\")
+                                    fnameExt = FindFilesInNASDrive(fpath, My.Settings.NASFolder + "FindAndUpdateTestCopies\")
 
                                     If (fnameExt Is Nothing) Then
                                         SaveErrorMessageToDB(UserName, drivePath, fpath, " File Not Found on \\fileserver.example\National_Macro_Project\MasterCopies drive")
@@ -380,7 +380,7 @@ Module FindAndUpdate
         Try
             ' The search always starts at C:\NATUserFiles\, whatever driveName holds. driveName
             ' only appears in the error text.
-            stack.Push("C:\NATUserFiles\")
+            stack.Push(My.Settings.UserFilesFolder)
 
             Do Until stack.Count = 0
                 Dim searchDirectory As String = stack.Pop()
@@ -531,7 +531,7 @@ Module FindAndUpdate
 
     Public Function ExecuteCMD(ByRef CMD As SqlCommand) As DataTable
         ' Integrated Security means the connection runs as the Windows user executing the program.
-        Dim cs As String = "Data Source=sqlhost.example;Initial Catalog=NMT;Persist Security Info=True;Integrated Security=SSPI"
+        Dim cs As String = My.Settings.NMTConnectionString
         Dim dt As New DataTable
         Try
             Dim cn As New SqlClient.SqlConnection(cs)

@@ -42,6 +42,33 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=sqlhost.example;Initial Catalog=NMT;Persist Security Info=True;Integrated Security=SSPI")>  _
+        Public ReadOnly Property NMTConnectionString() As String
+            Get
+                Return CType(Me("NMTConnectionString"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("C:\NATUserFiles\")>  _
+        Public ReadOnly Property UserFilesFolder() As String
+            Get
+                Return CType(Me("UserFilesFolder"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("\\fileserver.example\national_macro_project\")>  _
+        Public ReadOnly Property NASFolder() As String
+            Get
+                Return CType(Me("NASFolder"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
