@@ -243,6 +243,7 @@ Module FindAndUpdate
                                     Catch ex As Exception
                                         SaveErrorMessageToDB(UserName, drivePath, fpath, "File does not exist on C:(for non-Citrix user) / D:(for citrix user) drive")
                                         UpdateAutoBlackLastFound(fpath, UserName, True)
+                                        Continue For
                                     End Try
 
                                     'File does not exist
@@ -345,7 +346,7 @@ Module FindAndUpdate
     Private Function CheckifMarkedAsDeleted(ByVal nameExt As String, ByVal msid As String) As Boolean
         Dim tblAtoBalckRec As DataTable = GetAUTO_QUESTIONRecord(nameExt, msid)
 
-        If (tblAtoBalckRec.Rows(0).Item("MARK_DELETE") Is Nothing) Or (tblAtoBalckRec.Rows(0).Item("MARK_DELETE") = 0) Then
+        If (tblAtoBalckRec.Rows(0).Item("MARK_DELETE") Is DBNull.Value) OrElse (tblAtoBalckRec.Rows(0).Item("MARK_DELETE") = 0) Then
             Return False
         ElseIf tblAtoBalckRec.Rows(0).Item("MARK_DELETE") = True Then
             Return True
@@ -389,8 +390,8 @@ Module FindAndUpdate
                     file_ext = System.IO.Path.GetDirectoryName(foundFile)
                     file_name = System.IO.Path.GetFileName(foundFile)
                     ' Keys are bare file names, not full paths. A second file with the same name
-                    ' anywhere under the tree makes Hashtable.Add throw, and the catch below then
-                    ' ends the search for this extension, keeping whatever was added before it.
+                    ' anywhere under the tree is skipped, and the first one found is kept.
+                    If fpathHAsh.ContainsKey(file_name) Then Continue For
                     fpathHAsh.Add(file_name, file_ext + "\")
                     mDateHash.Add(file_name, File.GetLastWriteTime(foundFile.ToString()))
                     listOfAllFilesFound.Add(file_name)

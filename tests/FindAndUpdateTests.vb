@@ -155,7 +155,7 @@ Public Class FindAndUpdateTests
     End Sub
 
     <Fact>
-    Public Sub SecondFileOfTheSameNameEndsThatExtensionsScan()
+    Public Sub SecondFileOfTheSameNameIsSkippedAndTheScanGoesOn()
         Using logon As New Logon()
             logon.Place(logon.UserFiles, "a.vbs", "local", LocalTime)
             logon.Place(logon.UserFiles & "/x", "a.vbs", "local", LocalTime)
@@ -166,9 +166,8 @@ Public Class FindAndUpdateTests
             Next
 
             Assert.Equal(0, logon.Start())
-            Assert.Equal({User & "|1|1|Error while finding automation files on C:\"},
-                         logon.Query("SELECT MSID, FILEPATH, NAME_EXT, MSG FROM AUTO_ERROR_LOG"))
-            Assert.Equal({logon.UserFiles & "\|a.vbs", logon.UserFiles & "/x/y\|b.mac"},
+            Assert.Empty(logon.Query("SELECT MSG FROM AUTO_ERROR_LOG"))
+            Assert.Equal({logon.UserFiles & "\|a.vbs", logon.UserFiles & "/x/y\|b.mac", logon.UserFiles & "/x/y\|c.vbs"},
                          logon.Query("SELECT FILEPATH, NAME_EXT FROM AUTO_QUESTION ORDER BY NAME_EXT"))
         End Using
     End Sub
@@ -194,10 +193,16 @@ Public Class FindAndUpdateTests
             logon.Place(logon.UserFiles, "a.vbs", "local", LocalTime)
             Register(logon, "a.vbs", "elsewhere\", "NAT")
             logon.Execute("INSERT INTO AUTO_QUESTION (MSID, FILEPATH, NAME_EXT, MARK_DELETE) VALUES (@p0, 'old\', 'a.vbs', 0)", User)
+            ' A null mark counts as not marked.
+            logon.Place(logon.UserFiles, "b.vbs", "local", LocalTime)
+            Register(logon, "b.vbs", "elsewhere\", "NAT")
+            logon.Execute("INSERT INTO AUTO_QUESTION (MSID, FILEPATH, NAME_EXT, MARK_DELETE) VALUES (@p0, 'old\', 'b.vbs', NULL)", User)
 
             Assert.Equal(0, logon.Start())
             Assert.True(File.Exists(logon.UserFiles & "/a.vbs"))
-            Assert.Equal({"old\||"}, logon.Query("SELECT FILEPATH, ANS, LAST_FOUND FROM AUTO_QUESTION"))
+            Assert.True(File.Exists(logon.UserFiles & "/b.vbs"))
+            Assert.Equal({"old\||", "old\||"}, logon.Query("SELECT FILEPATH, ANS, LAST_FOUND FROM AUTO_QUESTION"))
+            Assert.Single(logon.Query("SELECT * FROM MACRO_UTILIZATION"))
         End Using
     End Sub
 
