@@ -86,18 +86,6 @@ Public Class FindAndUpdateTests
     End Sub
 
     <Fact>
-    Public Sub UnregisteredFileIsLeftAlone()
-        Using logon As New Logon()
-            logon.Place(logon.UserFiles, "a.vbs", "local", LocalTime)
-            logon.Place(logon.Nas & "FindAndUpdateTestCopies", "a.vbs", "master", MasterTime)
-
-            Assert.Equal(0, logon.Start())
-            Assert.Equal("local", Text(logon.UserFiles, "a.vbs"))
-            Assert.Empty(logon.Query("SELECT NAME_EXT FROM AUTO_QUESTION UNION ALL SELECT NAME_EXT FROM AUTO_ERROR_LOG"))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub UseRecordIsStoredAtTheEnd()
         Using logon As New Logon()
             Dim before As DateTime = DateTime.Now.AddSeconds(-1)
@@ -173,16 +161,19 @@ Public Class FindAndUpdateTests
     End Sub
 
     <Fact>
-    Public Sub FileOwnedBySomeoneElseIsLeftAlone()
+    Public Sub FileUnregisteredOrOwnedBySomeoneElseIsLeftAlone()
         Using logon As New Logon()
-            logon.Place(logon.UserFiles, "a.vbs", "local", LocalTime)
-            logon.Place(logon.UserFiles, "b.vbs", "local", LocalTime)
+            For Each name As String In {"a.vbs", "b.vbs", "c.vbs"}
+                logon.Place(logon.UserFiles, name, "local", LocalTime)
+            Next
             Register(logon, "a.vbs", logon.UserFiles & "\", "ACCOUNTS")
             Register(logon, "b.vbs", "elsewhere\", "ACCOUNTS")
             logon.Place(logon.Nas & "FindAndUpdateTestCopies", "a.vbs", "master", MasterTime)
+            logon.Place(logon.Nas & "FindAndUpdateTestCopies", "c.vbs", "master", MasterTime)
 
             Assert.Equal(0, logon.Start())
             Assert.Equal("local", Text(logon.UserFiles, "a.vbs"))
+            Assert.Equal("local", Text(logon.UserFiles, "c.vbs"))
             Assert.Empty(logon.Query("SELECT NAME_EXT FROM AUTO_QUESTION UNION ALL SELECT NAME_EXT FROM AUTO_ERROR_LOG"))
         End Using
     End Sub

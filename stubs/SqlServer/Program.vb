@@ -153,12 +153,11 @@ Module Program
         Dim kinds(reader.FieldCount - 1) As String
         w.Write(CByte(&H81)) : w.Write(CShort(reader.FieldCount))
         For i As Integer = 0 To reader.FieldCount - 1
-            kinds(i) = Regex.Match(reader.GetDataTypeName(i).ToUpperInvariant(), "^(BIT|DATETIME|INT)").Value
+            kinds(i) = Regex.Match(reader.GetDataTypeName(i).ToUpperInvariant(), "^(BIT|DATETIME)").Value
             w.Write(0) : w.Write(CShort(1)) ' user type, nullable
             Select Case kinds(i)
                 Case "BIT" : w.Write(New Byte() {&H68, 1})
                 Case "DATETIME" : w.Write(New Byte() {&H6F, 8})
-                Case "INT" : w.Write(New Byte() {&H26, 4})
                 Case Else : w.Write(CByte(&HE7)) : w.Write(CShort(8000)) : w.Write(Collation)
             End Select
             WriteName(w, reader.GetName(i))
@@ -177,8 +176,6 @@ Module Program
                         Dim value As DateTime = reader.GetDateTime(i)
                         w.Write(CByte(8)) : w.Write((value.Date - New DateTime(1900, 1, 1)).Days)
                         w.Write(CInt(value.TimeOfDay.Ticks * 3 \ 100000))
-                    Case "INT"
-                        w.Write(CByte(4)) : w.Write(reader.GetInt32(i))
                     Case Else
                         Dim text As Byte() = Encoding.Unicode.GetBytes(reader.GetString(i))
                         w.Write(CUShort(text.Length)) : w.Write(text)
