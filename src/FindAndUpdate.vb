@@ -6,7 +6,7 @@ Imports System.Threading.Thread
 
 Module FindAndUpdate
 
-#Region "DllONETWO"
+#Region "User32"
     Public Declare Function SetCursorPos Lib "User32.dll" (ByVal x As Integer, ByVal y As Integer) As Boolean
 
     Public Declare Sub mouse_event Lib "User32.dll" (ByVal dwFlags As UInteger, ByVal dx As UInteger, ByVal dy As UInteger, ByVal dwData As UInteger, ByVal dwExtraInfo As Integer)
@@ -35,46 +35,46 @@ Module FindAndUpdate
         'Main started.
         Dim start_time As System.DateTime = System.DateTime.Now
 
-        Dim file_name As String = Nothing
+        Dim drive_name As String = Nothing
         Dim file_ext As String = Nothing
 
-        Dim fpathHAsh As New Hashtable
+        Dim fpathHash As New Hashtable
         Dim mDateHash As New Hashtable
 
         Dim listOfAllFilesFound As New List(Of String)
 
-        ' Both branches scan the same folder; file_name only feeds the error text logged by
+        ' Both branches scan the same folder; drive_name only feeds the error text logged by
         ' FindAutomationfiles.
         If CheckIfACitrixUser() Then 'If the user is a citrix user then drive name should be "D" otherwise "C".
 
-            file_name = "D:\"
+            drive_name = "D:\"
             file_ext = "*.vbs"
-            FindAutomationfiles(file_name, file_ext, fpathHAsh, mDateHash, listOfAllFilesFound)
+            FindAutomationfiles(drive_name, file_ext, fpathHash, mDateHash, listOfAllFilesFound)
             file_ext = "*.mac"
-            FindAutomationfiles(file_name, file_ext, fpathHAsh, mDateHash, listOfAllFilesFound)
+            FindAutomationfiles(drive_name, file_ext, fpathHash, mDateHash, listOfAllFilesFound)
             file_ext = "*.mex"
-            FindAutomationfiles(file_name, file_ext, fpathHAsh, mDateHash, listOfAllFilesFound)
+            FindAutomationfiles(drive_name, file_ext, fpathHash, mDateHash, listOfAllFilesFound)
             file_ext = "*.xlsm"
-            FindAutomationfiles(file_name, file_ext, fpathHAsh, mDateHash, listOfAllFilesFound)
+            FindAutomationfiles(drive_name, file_ext, fpathHash, mDateHash, listOfAllFilesFound)
 
             ' ProcessFile returns -1 only when its loop was aborted by an exception. The process
             ' then exits with code 1, otherwise with 0.
-            If (ProcessFile(listOfAllFilesFound, fpathHAsh, mDateHash, start_time) = -1) Then
+            If (ProcessFile(listOfAllFilesFound, fpathHash, mDateHash, start_time) = -1) Then
                 Environment.Exit(1)
             Else
             End If
         Else
-            file_name = "C:\"
+            drive_name = "C:\"
             file_ext = "*.vbs"
-            FindAutomationfiles(file_name, file_ext, fpathHAsh, mDateHash, listOfAllFilesFound)
+            FindAutomationfiles(drive_name, file_ext, fpathHash, mDateHash, listOfAllFilesFound)
             file_ext = "*.mac"
-            FindAutomationfiles(file_name, file_ext, fpathHAsh, mDateHash, listOfAllFilesFound)
+            FindAutomationfiles(drive_name, file_ext, fpathHash, mDateHash, listOfAllFilesFound)
             file_ext = "*.mex"
-            FindAutomationfiles(file_name, file_ext, fpathHAsh, mDateHash, listOfAllFilesFound)
+            FindAutomationfiles(drive_name, file_ext, fpathHash, mDateHash, listOfAllFilesFound)
             file_ext = "*.xlsm"
-            FindAutomationfiles(file_name, file_ext, fpathHAsh, mDateHash, listOfAllFilesFound)
+            FindAutomationfiles(drive_name, file_ext, fpathHash, mDateHash, listOfAllFilesFound)
 
-            If (ProcessFile(listOfAllFilesFound, fpathHAsh, mDateHash, start_time) = -1) Then
+            If (ProcessFile(listOfAllFilesFound, fpathHash, mDateHash, start_time) = -1) Then
                 Environment.Exit(1)
             Else
             End If
@@ -88,10 +88,10 @@ Module FindAndUpdate
         Dim UserName As String = Nothing
         Dim drivePath As String = Nothing
         Dim fext As String = Nothing
-        Dim fpath As String = Nothing
+        Dim nameExt As String = Nothing
         Dim master_mdate As String = Nothing
         Dim actual_mdate As String = Nothing
-        Dim fnameExt As String = Nothing
+        Dim masterPath As String = Nothing
         Dim citrix As Integer = 0
         Dim endT As Date 'Used for footprinting
 
@@ -106,7 +106,7 @@ Module FindAndUpdate
                 ' fpathHash holds the folder with a trailing backslash and foundFile is the bare
                 ' name, so drivePath + foundFile is the full local path.
                 drivePath = CStr(fpathHash(foundFile))
-                fpath = foundFile
+                nameExt = foundFile
                 actual_mdate = CStr(mdateHash(foundFile))
 
                 ' GetExtension includes the dot, so comparisons use ".mac". Equals is
@@ -114,11 +114,11 @@ Module FindAndUpdate
                 fext = System.IO.Path.GetExtension(foundFile.ToString())
                 'Does the file have the correct extension?
 
-                If CheckIfFoundInWhiteList(fpath) Then
+                If CheckIfFoundInWhiteList(nameExt) Then
                     ' Files in the register but not owned by NAT, and files not in the register at
                     ' all, are left untouched and not logged.
-                    If CheckIfOwnedByNAT(fpath) Then
-                        If CheckIfFilePathIsCorrect(drivePath, fpath) Then
+                    If CheckIfOwnedByNAT(nameExt) Then
+                        If CheckIfFilePathIsCorrect(drivePath, nameExt) Then
                             'Update file from uncontrolled drive but (only-Non-Citrix type users)
                             If (CheckIfACitrixUser()) Then
                                 citrix = 1
@@ -130,14 +130,14 @@ Module FindAndUpdate
                                     'File(s) is/are on Citrix environment so should always be updated from the NAT path
                                     'copy the file with same name irrespective of extension
                                 End If
-                                fnameExt = FindFilesInNASDrive(fpath, My.Settings.NASFolder + "FindAndUpdateTestCopies\")
+                                masterPath = FindFilesInNASDrive(nameExt, My.Settings.NASFolder + "FindAndUpdateTestCopies\")
                                 'Check if the file is on the NAT path. If not insert that information on an error table.
-                                If (fnameExt Is Nothing) Then
-                                    SaveErrorMessageToDB(UserName, drivePath, fpath, " File Not Found on \\fileserver.example\national_macro_project\FindAndUpdateTestCopies\")
+                                If (masterPath Is Nothing) Then
+                                    SaveErrorMessageToDB(UserName, drivePath, nameExt, " File Not Found on \\fileserver.example\national_macro_project\FindAndUpdateTestCopies\")
                                     Continue For
                                 End If
 
-                                master_mdate = CStr(File.GetLastWriteTime(fnameExt))
+                                master_mdate = CStr(File.GetLastWriteTime(masterPath))
 
                                 ' Both sides are dates turned into text by CStr and parsed back,
                                 ' so they compare to the second. Any difference, older or newer,
@@ -153,9 +153,9 @@ Module FindAndUpdate
                                     Try
                                         ' The third argument True overwrites the existing local
                                         ' file.
-                                        My.Computer.FileSystem.CopyFile(fnameExt, drivePath + foundFile.ToString(), True)
+                                        My.Computer.FileSystem.CopyFile(masterPath, drivePath + foundFile.ToString(), True)
                                     Catch ex As Exception
-                                        SaveErrorMessageToDB(UserName, drivePath, fpath, "Error while copying file from \\fileserver.example\national_macro_project\FindAndUpdateMasterCopies\ to" + drivePath + foundFile.ToString() + ex.Message.ToString())
+                                        SaveErrorMessageToDB(UserName, drivePath, nameExt, "Error while copying file from \\fileserver.example\national_macro_project\FindAndUpdateMasterCopies\ to" + drivePath + foundFile.ToString() + ex.Message.ToString())
                                     End Try
                                 End If
 
@@ -166,14 +166,14 @@ Module FindAndUpdate
                                 ' other types from FindAndUpdateTestCopies.
                                 If fext.Equals(".mac") Then
 
-                                    fnameExt = FindFilesInNASDrive(fpath, My.Settings.NASFolder + "FindAndUpdateTest\")
+                                    masterPath = FindFilesInNASDrive(nameExt, My.Settings.NASFolder + "FindAndUpdateTest\")
 
-                                    If (fnameExt Is Nothing) Then
-                                        SaveErrorMessageToDB(UserName, drivePath, fpath, " File Not Found on \\fileserver.example\national_macro_project\FindAndUpdateMaster\ drive")
+                                    If (masterPath Is Nothing) Then
+                                        SaveErrorMessageToDB(UserName, drivePath, nameExt, " File Not Found on \\fileserver.example\national_macro_project\FindAndUpdateMaster\ drive")
                                         Continue For
                                     End If
 
-                                    master_mdate = CStr(File.GetLastWriteTime(fnameExt))
+                                    master_mdate = CStr(File.GetLastWriteTime(masterPath))
 
                                     If Date.Compare(actual_mdate, master_mdate) = 0 Then
                                         'File modified date from Non-Uncontrolled matches
@@ -186,7 +186,7 @@ Module FindAndUpdate
                                         Try
                                             My.Computer.FileSystem.CopyFile(My.Settings.NASFolder + "FindAndUpdateTest\" + foundFile.ToString(), drivePath + foundFile.ToString(), True)
                                         Catch ex As Exception
-                                            SaveErrorMessageToDB(UserName, drivePath, fpath, "Error copying file from \\fileserver.example\National_Macro_Project\FindAndUpdateMaster\ drive to c:\ drive")
+                                            SaveErrorMessageToDB(UserName, drivePath, nameExt, "Error copying file from \\fileserver.example\National_Macro_Project\FindAndUpdateMaster\ drive to c:\ drive")
                                             'Insert error inside the DB as well
                                             Continue For
                                         End Try
@@ -194,14 +194,14 @@ Module FindAndUpdate
 
                                 Else
                                     'File needs to be updated only from the Non-Uncontrolled path drive
-                                    fnameExt = FindFilesInNASDrive(fpath, My.Settings.NASFolder + "FindAndUpdateTestCopies\")
+                                    masterPath = FindFilesInNASDrive(nameExt, My.Settings.NASFolder + "FindAndUpdateTestCopies\")
 
-                                    If (fnameExt Is Nothing) Then
-                                        SaveErrorMessageToDB(UserName, drivePath, fpath, " File Not Found on \\fileserver.example\National_Macro_Project\MasterCopies drive")
+                                    If (masterPath Is Nothing) Then
+                                        SaveErrorMessageToDB(UserName, drivePath, nameExt, " File Not Found on \\fileserver.example\National_Macro_Project\MasterCopies drive")
                                         Continue For
                                     End If
 
-                                    master_mdate = CStr(File.GetLastWriteTime(fnameExt))
+                                    master_mdate = CStr(File.GetLastWriteTime(masterPath))
 
                                     If Date.Compare(actual_mdate, master_mdate) = 0 Then
                                         'File modified date from Non-Uncontrolled matches
@@ -212,9 +212,9 @@ Module FindAndUpdate
                                     Else
                                         'Dates don`t match update the file that is on D`
                                         Try
-                                            My.Computer.FileSystem.CopyFile(fnameExt, drivePath + foundFile.ToString(), True)
+                                            My.Computer.FileSystem.CopyFile(masterPath, drivePath + foundFile.ToString(), True)
                                         Catch ex As Exception
-                                            SaveErrorMessageToDB(UserName, drivePath, fpath, "Error copying file from \\fileserver.example\National_Macro_Project\MasterCopies\ drive to c:\ drive")
+                                            SaveErrorMessageToDB(UserName, drivePath, nameExt, "Error copying file from \\fileserver.example\National_Macro_Project\MasterCopies\ drive to c:\ drive")
                                             Continue For
                                         End Try
                                     End If
@@ -230,31 +230,31 @@ Module FindAndUpdate
                             ' For files whose folder differs from the register, a known entry is
                             ' deleted only when marked for deletion, and an unknown one is
                             ' recorded and left in place.
-                            If CheckIfInBlackList(fpath, UserName) Then
+                            If CheckIfInBlackList(nameExt, UserName) Then
                                 'Update the table with the last known location
-                                If CheckifMarkedAsDeleted(fpath, UserName) Then
+                                If CheckifMarkedAsDeleted(nameExt, UserName) Then
                                     Try
-                                        If (File.Exists(drivePath + fpath)) Then
+                                        If (File.Exists(drivePath + nameExt)) Then
                                             ' File.Exists covers the file having gone since the
                                             ' scan.
-                                            File.Delete(drivePath + fpath)
+                                            File.Delete(drivePath + nameExt)
                                         End If
 
                                     Catch ex As Exception
-                                        SaveErrorMessageToDB(UserName, drivePath, fpath, "File does not exist on C:(for non-Citrix user) / D:(for citrix user) drive")
-                                        UpdateAutoBlackLastFound(fpath, UserName, True)
+                                        SaveErrorMessageToDB(UserName, drivePath, nameExt, "File does not exist on C:(for non-Citrix user) / D:(for citrix user) drive")
+                                        UpdateAutoBlackLastFound(nameExt, UserName, True)
                                         Continue For
                                     End Try
 
                                     'File does not exist
-                                    UpdateAutoBlackLastFound(fpath, UserName, False)
+                                    UpdateAutoBlackLastFound(nameExt, UserName, False)
                                 Else
                                     Continue For
                                 End If
 
                             Else
                                 'Does not belong inside the table so insert it on the table and abort the update
-                                InsertToAutoBlack(UserName, drivePath, fpath)
+                                InsertToAutoBlack(UserName, drivePath, nameExt)
                             End If
                         End If
                     Else
@@ -269,7 +269,7 @@ Module FindAndUpdate
             Return 0
         Catch ex As Exception
 
-            SaveErrorMessageToDB(UserName, drivePath, fpath, "Error occured: " & ex.Message.ToString())
+            SaveErrorMessageToDB(UserName, drivePath, nameExt, "Error occured: " & ex.Message.ToString())
             Return -1
         End Try
 
@@ -329,10 +329,10 @@ Module FindAndUpdate
         ' the folder including its trailing backslash, e.g. "C:\NATUserFiles\Macros\" matches a
         ' file found in that folder but "C:\NATUserFiles\Macros" does not. Case is ignored, and a
         ' null FILEPATH becomes "", which never matches.
-        Dim orginalFilepath As String = CStr(tblOwnership.Rows(0).Item("FILEPATH").ToString.ToUpper)
+        Dim originalFilepath As String = CStr(tblOwnership.Rows(0).Item("FILEPATH").ToString.ToUpper)
 
         Try
-            If orginalFilepath.Equals(filePath.ToUpper) Then
+            If originalFilepath.Equals(filePath.ToUpper) Then
                 Return True
             Else
                 Return False
@@ -344,11 +344,11 @@ Module FindAndUpdate
     End Function
 
     Private Function CheckifMarkedAsDeleted(ByVal nameExt As String, ByVal msid As String) As Boolean
-        Dim tblAtoBalckRec As DataTable = GetAUTO_QUESTIONRecord(nameExt, msid)
+        Dim tblAutoBlackRec As DataTable = GetAUTO_QUESTIONRecord(nameExt, msid)
 
-        If (tblAtoBalckRec.Rows(0).Item("MARK_DELETE") Is DBNull.Value) OrElse (tblAtoBalckRec.Rows(0).Item("MARK_DELETE") = 0) Then
+        If (tblAutoBlackRec.Rows(0).Item("MARK_DELETE") Is DBNull.Value) OrElse (tblAutoBlackRec.Rows(0).Item("MARK_DELETE") = 0) Then
             Return False
-        ElseIf tblAtoBalckRec.Rows(0).Item("MARK_DELETE") = True Then
+        ElseIf tblAutoBlackRec.Rows(0).Item("MARK_DELETE") = True Then
             Return True
         Else
             'Unknown Row
@@ -358,8 +358,8 @@ Module FindAndUpdate
 
     Private Function CheckIfInBlackList(ByVal nameExt As String, ByVal msid As String) As Boolean
 
-        Dim tblAtoBalckRec As DataTable = GetAUTO_QUESTIONRecord(nameExt, msid)
-        If (tblAtoBalckRec.Rows.Count = 0) Then
+        Dim tblAutoBlackRec As DataTable = GetAUTO_QUESTIONRecord(nameExt, msid)
+        If (tblAutoBlackRec.Rows.Count = 0) Then
             Return False
         Else
             Return True
@@ -367,14 +367,14 @@ Module FindAndUpdate
 
     End Function
 
-    Private Function FindAutomationfiles(ByVal driveName As String, ByVal ext As String, ByRef fpathHAsh As Hashtable, ByRef mDateHash As Hashtable, ByRef listOfAllFilesFound As List(Of String)) As Integer
+    Private Function FindAutomationfiles(ByVal driveName As String, ByVal ext As String, ByRef fpathHash As Hashtable, ByRef mDateHash As Hashtable, ByRef listOfAllFilesFound As List(Of String)) As Integer
         ' Iterative walk with an explicit stack. An unreadable folder throws out of the whole
         ' walk, unlike in FindFilesInNASDrive, which skips it.
         Dim stack As New Stack(Of String)
         Dim searchPattern As String = ext
         Dim files As String()
         Dim foundFile As String
-        Dim file_ext As String = Nothing
+        Dim file_folder As String = Nothing
         Dim file_name As String = Nothing
 
 
@@ -387,12 +387,12 @@ Module FindAndUpdate
                 Dim searchDirectory As String = stack.Pop()
                 files = System.IO.Directory.GetFiles(searchDirectory, searchPattern)
                 For Each foundFile In files
-                    file_ext = System.IO.Path.GetDirectoryName(foundFile)
+                    file_folder = System.IO.Path.GetDirectoryName(foundFile)
                     file_name = System.IO.Path.GetFileName(foundFile)
                     ' Keys are bare file names, not full paths. A second file with the same name
                     ' anywhere under the tree is skipped, and the first one found is kept.
-                    If fpathHAsh.ContainsKey(file_name) Then Continue For
-                    fpathHAsh.Add(file_name, file_ext + "\")
+                    If fpathHash.ContainsKey(file_name) Then Continue For
+                    fpathHash.Add(file_name, file_folder + "\")
                     mDateHash.Add(file_name, File.GetLastWriteTime(foundFile.ToString()))
                     listOfAllFilesFound.Add(file_name)
                 Next foundFile
@@ -409,8 +409,8 @@ Module FindAndUpdate
         Return 0
     End Function
 
-    Private Function CheckIfFoundInWhiteList(ByVal file_ext As String) As Boolean
-        Dim tblWhitelist As DataTable = GetAuto_KnownRecord(file_ext)
+    Private Function CheckIfFoundInWhiteList(ByVal nameExt As String) As Boolean
+        Dim tblWhitelist As DataTable = GetAuto_KnownRecord(nameExt)
 
         If (tblWhitelist.Rows.Count > 0) Then
             Return True
@@ -422,7 +422,7 @@ Module FindAndUpdate
 
     Private Function FindFilesInNASDrive(ByVal nameExt As String, ByVal folderPath As String) As String
 
-        Dim dir As String()
+        Dim files As String()
         Dim filePath As String = Nothing
         Dim fileName As String = Nothing
         Dim searchPattern As String = nameExt
@@ -435,8 +435,8 @@ Module FindAndUpdate
                 ' The file name itself is the search pattern, so each folder yields at most the
                 ' matching name. The whole tree is walked, and if several folders hold the file,
                 ' the last one visited wins.
-                dir = Directory.GetFiles(searchDirectory, searchPattern)
-                For Each foundPath As String In dir
+                files = Directory.GetFiles(searchDirectory, searchPattern)
+                For Each foundPath As String In files
                     fileName = System.IO.Path.GetFileName(foundPath)
 
                     If fileName.ToUpper().Equals(nameExt.ToUpper()) = True Then
