@@ -111,7 +111,7 @@ Module FindAndUpdate
 
                 ' GetExtension includes the dot, so comparisons use ".mac". Equals is
                 ' case-sensitive, so ".MAC" takes the non-.mac route.
-                fext = System.IO.Path.GetExtension(foundFile.ToString())
+                fext = System.IO.Path.GetExtension(foundFile)
                 'Does the file have the correct extension?
 
                 If CheckIfFoundInWhiteList(nameExt) Then
@@ -153,9 +153,9 @@ Module FindAndUpdate
                                     Try
                                         ' The third argument True overwrites the existing local
                                         ' file.
-                                        My.Computer.FileSystem.CopyFile(masterPath, drivePath + foundFile.ToString(), True)
+                                        My.Computer.FileSystem.CopyFile(masterPath, drivePath + foundFile, True)
                                     Catch ex As Exception
-                                        SaveErrorMessageToDB(UserName, drivePath, nameExt, "Error while copying file from \\fileserver.example\national_macro_project\FindAndUpdateMasterCopies\ to" + drivePath + foundFile.ToString() + ex.Message.ToString())
+                                        SaveErrorMessageToDB(UserName, drivePath, nameExt, "Error while copying file from \\fileserver.example\national_macro_project\FindAndUpdateMasterCopies\ to" + drivePath + foundFile + ex.Message)
                                     End Try
                                 End If
 
@@ -184,7 +184,7 @@ Module FindAndUpdate
                                     Else
                                         'Dates don`t match update the file that is on D`
                                         Try
-                                            My.Computer.FileSystem.CopyFile(My.Settings.NASFolder + "FindAndUpdateTest\" + foundFile.ToString(), drivePath + foundFile.ToString(), True)
+                                            My.Computer.FileSystem.CopyFile(My.Settings.NASFolder + "FindAndUpdateTest\" + foundFile, drivePath + foundFile, True)
                                         Catch ex As Exception
                                             SaveErrorMessageToDB(UserName, drivePath, nameExt, "Error copying file from \\fileserver.example\National_Macro_Project\FindAndUpdateMaster\ drive to c:\ drive")
                                             'Insert error inside the DB as well
@@ -212,7 +212,7 @@ Module FindAndUpdate
                                     Else
                                         'Dates don`t match update the file that is on D`
                                         Try
-                                            My.Computer.FileSystem.CopyFile(masterPath, drivePath + foundFile.ToString(), True)
+                                            My.Computer.FileSystem.CopyFile(masterPath, drivePath + foundFile, True)
                                         Catch ex As Exception
                                             SaveErrorMessageToDB(UserName, drivePath, nameExt, "Error copying file from \\fileserver.example\National_Macro_Project\MasterCopies\ drive to c:\ drive")
                                             Continue For
@@ -269,7 +269,7 @@ Module FindAndUpdate
             Return 0
         Catch ex As Exception
 
-            SaveErrorMessageToDB(UserName, drivePath, nameExt, "Error occured: " & ex.Message.ToString())
+            SaveErrorMessageToDB(UserName, drivePath, nameExt, "Error occured: " & ex.Message)
             Return -1
         End Try
 
@@ -299,8 +299,8 @@ Module FindAndUpdate
         End If
     End Function
 
-    Private Function CheckIfOwnedByNAT(ByVal nameExt As Object) As Boolean
-        Dim tblOwnership As DataTable = GetAuto_KnownRecord(CStr(nameExt))
+    Private Function CheckIfOwnedByNAT(ByVal nameExt As String) As Boolean
+        Dim tblOwnership As DataTable = GetAuto_KnownRecord(nameExt)
 
         ' Rows(0) assumes a record exists. This is only reached after CheckIfFoundInWhiteList has
         ' found at least one row for the same name, and only the first row is read.
@@ -329,7 +329,7 @@ Module FindAndUpdate
         ' the folder including its trailing backslash, e.g. "C:\NATUserFiles\Macros\" matches a
         ' file found in that folder but "C:\NATUserFiles\Macros" does not. Case is ignored, and a
         ' null FILEPATH becomes "", which never matches.
-        Dim originalFilepath As String = CStr(tblOwnership.Rows(0).Item("FILEPATH").ToString.ToUpper)
+        Dim originalFilepath As String = tblOwnership.Rows(0).Item("FILEPATH").ToString.ToUpper
 
         Try
             If originalFilepath.Equals(filePath.ToUpper) Then
@@ -371,7 +371,6 @@ Module FindAndUpdate
         ' Iterative walk with an explicit stack. An unreadable folder throws out of the whole
         ' walk, unlike in FindFilesInNASDrive, which skips it.
         Dim stack As New Stack(Of String)
-        Dim searchPattern As String = ext
         Dim files As String()
         Dim foundFile As String
         Dim file_folder As String = Nothing
@@ -385,7 +384,7 @@ Module FindAndUpdate
 
             Do Until stack.Count = 0
                 Dim searchDirectory As String = stack.Pop()
-                files = System.IO.Directory.GetFiles(searchDirectory, searchPattern)
+                files = System.IO.Directory.GetFiles(searchDirectory, ext)
                 For Each foundFile In files
                     file_folder = System.IO.Path.GetDirectoryName(foundFile)
                     file_name = System.IO.Path.GetFileName(foundFile)
@@ -393,7 +392,7 @@ Module FindAndUpdate
                     ' anywhere under the tree is skipped, and the first one found is kept.
                     If fpathHash.ContainsKey(file_name) Then Continue For
                     fpathHash.Add(file_name, file_folder + "\")
-                    mDateHash.Add(file_name, File.GetLastWriteTime(foundFile.ToString()))
+                    mDateHash.Add(file_name, File.GetLastWriteTime(foundFile))
                     listOfAllFilesFound.Add(file_name)
                 Next foundFile
                 For Each subdirectory As String In System.IO.Directory.GetDirectories(searchDirectory)
@@ -425,7 +424,6 @@ Module FindAndUpdate
         Dim files As String()
         Dim filePath As String = Nothing
         Dim fileName As String = Nothing
-        Dim searchPattern As String = nameExt
         Dim stack As New Stack(Of String)
         stack.Push(folderPath)
         Do Until stack.Count = 0
@@ -435,7 +433,7 @@ Module FindAndUpdate
                 ' The file name itself is the search pattern, so each folder yields at most the
                 ' matching name. The whole tree is walked, and if several folders hold the file,
                 ' the last one visited wins.
-                files = Directory.GetFiles(searchDirectory, searchPattern)
+                files = Directory.GetFiles(searchDirectory, nameExt)
                 For Each foundPath As String In files
                     fileName = System.IO.Path.GetFileName(foundPath)
 
