@@ -222,7 +222,7 @@ Module FindAndUpdate
 
                             End If
 
-                            'Wrong location or Unkown location
+                            'Wrong location or Unknown location
                             'Check what type of user we have 
 
                         Else 'Wrong location
@@ -279,7 +279,7 @@ Module FindAndUpdate
 
 
     ''' <summary>
-    '''  Returnts true if the user is a Citrix user
+    '''  Returns true if the user is a Citrix user
     ''' </summary>
     ''' <returns>Boolean</returns>
     ''' <remarks>This function does not take any parameters</remarks>
@@ -378,7 +378,7 @@ Module FindAndUpdate
 
 
         Try
-            ' The search always starts at C:\NATUserFiles\, whatever driveName holds. driveName
+            ' The search always starts at the UserFilesFolder setting, whatever driveName holds. driveName
             ' only appears in the error text.
             stack.Push(My.Settings.UserFilesFolder)
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The jobs of FindAndUpdate, each run through the built program against the SQL Server stand-in.
+''' What FindAndUpdate does at logon, each case run through the built program against the SQL Server stand-in.
 ''' </summary>
 Public Class FindAndUpdateTests
 
